@@ -10,18 +10,18 @@ Imports System.Web
 Public Class ProcessModelInfo
 
   Shared Function GetHistory(ByVal numRecords As Integer) As ProcessInfo()
-    Dim proc As Process = Process.GetCurrentProcess()
-    ' Mono counts the requests that this process has served in the "ASP.NET" category.
-    Dim requests As New PerformanceCounter("ASP.NET", "Requests Total", True)
-    Dim info As New ProcessInfo(proc.StartTime, DateTime.Now.Subtract(proc.StartTime), proc.Id, _
-                                CInt(requests.RawValue), ProcessStatus.Alive, _
-                                ProcessShutdownReason.None, CInt(proc.PeakWorkingSet64 \ (1024 * 1024)))
-
     If (numRecords < 1) Then
       Return New ProcessInfo() {}
     End If
 
-    Return New ProcessInfo() {info}
+    Dim proc As Process = Process.GetCurrentProcess()
+    ' Mono counts the requests that this process has served in the "ASP.NET" category.
+    Dim requests As New PerformanceCounter("ASP.NET", "Requests Total", True)
+
+    Return New ProcessInfo() {New ProcessInfo(proc.StartTime, DateTime.Now.Subtract(proc.StartTime), _
+                                              proc.Id, CInt(requests.RawValue), ProcessStatus.Alive, _
+                                              ProcessShutdownReason.None, _
+                                              CInt(proc.PeakWorkingSet64 \ (1024 * 1024)))}
   End Function
 
 End Class
