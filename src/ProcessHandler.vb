@@ -91,7 +91,7 @@ Public Class ProcessHandler
 
   Public ReadOnly Property IsReusable() As Boolean Implements IHttpHandler.IsReusable
     Get
-      Return True
+      Return False
     End Get
   End Property
 
@@ -101,12 +101,14 @@ Public Class ProcessHandler
 
     ' add the control title
     row = AddRow(table)
-    ' The table has seven columns, matching the seven cells each process row writes.
+    ' The table has seven columns, matching the seven cells each process row writes: the title
+    ' spans six and a blank header cell the seventh.
     With AddHeaderCell(row, "<h1>Process History</h1>")
       .HorizontalAlign = HorizontalAlign.Left
-      .ColumnSpan = 7
+      .ColumnSpan = 6
     End With
     AddHeaderCell(row, "&nbsp")
+    row = AddRow(table)
     cell = AddCell(row, "&nbsp")
     cell.ColumnSpan = 7
 
@@ -242,11 +244,11 @@ Public Class ProcessHandler
     Return cell
   End Function
 
-  Private Function FormatAge(ByVal age As TimeSpan) As String
+  Friend Function FormatAge(ByVal age As TimeSpan) As String
     Dim sb As New StringBuilder
 
-    ' Days are dropped: an age of 1 day 2 h 3 min 4 s shows as 02:03:04.
-    sb.AppendFormat("{0:00}:{1:00}:{2:00}", age.Hours, age.Minutes, age.Seconds)
+    ' Days count as hours: an age of 1 day 2 h 3 min 4 s shows as 26:03:04.
+    sb.AppendFormat("{0:00}:{1:00}:{2:00}", age.Days * 24 + age.Hours, age.Minutes, age.Seconds)
 
     Return sb.ToString
   End Function

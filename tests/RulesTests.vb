@@ -53,4 +53,9 @@ Public Class RulesTests
     Assert.Equal(5, list.MaximumRequests)
   End Sub
 
+  <Fact>
+  Sub AgesKeepWholeDays()
+    Assert.Equal("26:03:04", New ProcessHandler().FormatAge(New TimeSpan(1, 2, 3, 4)))
+  End Sub
+
 End Class

@@ -38,6 +38,18 @@ Public Class SiteTests
   End Sub
 
   <Fact>
+  Sub ConcurrentCallersEachGetOneWholePage()
+    ServicePointManager.FindServicePoint(New Uri(_url)).ConnectionLimit = 10
+    Dim pages As String() = Enumerable.Range(0, 10).AsParallel().WithDegreeOfParallelism(10) _
+      .Select(Function(i) GetPage(IPAddress.Loopback)).ToArray()
+
+    For Each page As String In pages
+      Assert.Single(Regex.Matches(page, "<html>"))
+      Assert.EndsWith("</html>", page.TrimEnd())
+    Next
+  End Sub
+
+  <Fact>
   Sub OtherCallerIsRefused()
     Dim page As String = GetPage(IPAddress.Parse("127.0.0.2"))
 
