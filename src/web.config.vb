@@ -85,13 +85,12 @@ Public Class ProcessViewerSectionHandler
 
     ' requestLimit is required; values above 100 are ignored and keep the default, e.g. 250
     ' leaves 100, while 40 is used as given.
-    Dim temp As Integer = CType(helper.GetIntegerAttribute("requestLimit"), Integer)
-    If (temp <= 100) Then
-      config.RequestLimit = temp
+    Dim requestLimit As Integer = helper.GetIntegerAttribute("requestLimit")
+    If (requestLimit <= 100) Then
+      config.RequestLimit = requestLimit
     End If
 
-    Dim str As String = helper.GetStringAttribute("permittedHosts")
-    config.PermittedHosts = str.Split(", ".ToCharArray)
+    config.PermittedHosts = helper.GetStringAttribute("permittedHosts").Split(", ".ToCharArray)
 
     Return config
   End Function
