@@ -27,12 +27,10 @@ Public Class ProcessHandler
     Get
       ' The manifest resource "stylesheet" is read on every use and written unchanged into the
       ' head element.
-      Dim s As IO.Stream = _
-        Assembly.GetExecutingAssembly.GetManifestResourceStream("stylesheet")
-      Dim reader As New IO.StreamReader(s)
-      Dim css As String = reader.ReadToEnd()
+      Dim reader As New IO.StreamReader( _
+        Assembly.GetExecutingAssembly.GetManifestResourceStream("stylesheet"))
 
-      Return css
+      Return reader.ReadToEnd()
     End Get
   End Property
 
@@ -196,7 +194,6 @@ Public Class ProcessHandler
 
   Public Sub CreateErrorReport(ByVal table As Table)
     Dim row As TableRow
-    Dim cell As TableCell
 
     ' Create a report that retrieval of the reporting
     ' information is disabled for IP addresses not explicitly
@@ -210,7 +207,7 @@ Public Class ProcessHandler
     row.CssClass = "subhead"
 
     row = AddRow(table)
-    cell = AddCell(row, "Process history is not available from your IP address. <br />Please contact the administrator of this site if you believe you should not have received this error.")
+    AddCell(row, "Process history is not available from your IP address. <br />Please contact the administrator of this site if you believe you should not have received this error.")
     row = AddRow(table)
     row.CssClass = "subhead"
     
